@@ -210,7 +210,7 @@ Public Class SecureCombobox
         Catch
             Return Nothing
         Finally
-            Runtime.InteropServices.Marshal.ZeroFreeGlobalAllocUnicode(pntr)
+            If pntr <> IntPtr.Zero Then Runtime.InteropServices.Marshal.ZeroFreeGlobalAllocUnicode(pntr)
         End Try
     End Function
 
