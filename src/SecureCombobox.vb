@@ -16,7 +16,8 @@ Public Class SecureCombobox
             Return SecurelyShowString()
         End Get
         Set(value As String)
-
+            secureString.Clear()
+            ProcessIndexChanged(value)
         End Set
     End Property
 
@@ -25,7 +26,8 @@ Public Class SecureCombobox
             Return secureString
         End Get
         Set(value As Security.SecureString)
-
+            secureString = value
+            ResetDisplayCharacters(SelectionStart)
         End Set
     End Property
 

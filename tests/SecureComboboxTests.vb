@@ -98,4 +98,24 @@ Public Class SecureComboboxTests
         Assert.Equal("secret", combo.Text)
     End Sub
 
+    <Fact>
+    Public Sub SettingReplacesTheValueThatTypingThenEdits()
+        Dim combo As New TypedCombobox()
+        combo.Type("xyz")
+        combo.ShowSecString = "ab"
+        Assert.Equal("ab", combo.ShowSecString)
+        Assert.Equal(2, combo.SecString.Length)
+        Assert.Equal("ab", combo.Text)
+
+        combo.SecString = New Net.NetworkCredential("", "hello").SecurePassword
+        Assert.Equal("hello", combo.ShowSecString)
+        Assert.Equal(5, combo.SecString.Length)
+        Assert.Equal("hello", combo.Text)
+
+        combo.SelectionStart = 5
+        combo.Type("!")
+        Assert.Equal("hello!", combo.ShowSecString)
+        Assert.Equal("hello!", combo.Text)
+    End Sub
+
 End Class
