@@ -56,7 +56,7 @@ Public Class SecureCombobox
                 ' Marking the key handled stops the base control from editing Text itself, so
                 ' edits reach Text only through secureString.
                 e.Handled = True
-            Else
+            ElseIf Not Char.IsControl(e.KeyChar) Then
                 ProcessNewCharacter(e.KeyChar)
                 e.Handled = True
             End If
@@ -181,7 +181,7 @@ Public Class SecureCombobox
     ' par cursorPos integer cursor position after edit
     Private Sub ResetDisplayCharacters(cursorPos As Integer)
         Try
-            Text = SecurelyShowString()
+            Text = New String(pswdChar, secureString.Length)
 
             ' Setting Text moves the caret, so it is restored afterwards.
             SelectionStart = cursorPos

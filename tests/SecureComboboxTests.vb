@@ -21,17 +21,19 @@ Public Class SecureComboboxTests
     <Fact>
     Public Sub TypingInsertsAtCaretAndReplacesSelection()
         Dim combo As New TypedCombobox()
-        combo.Type("abd")
+        ' Enter, Escape and Ctrl shortcuts arrive as control characters and add nothing.
+        combo.Type("abd" & ControlChars.Cr & ChrW(27) & ChrW(22))
         combo.SelectionStart = 2
         combo.Type("c")
-        Assert.Equal("abcd", combo.Text)
+        Assert.Equal("abcd", combo.ShowSecString)
+        Assert.Equal("••••", combo.Text)
         Assert.Equal(3, combo.SelectionStart)
 
         combo.SelectionStart = 1
         combo.SelectionLength = 2
         combo.Type("X")
         Assert.Equal("aXd", combo.ShowSecString)
-        Assert.Equal("aXd", combo.Text)
+        Assert.Equal("•••", combo.Text)
         Assert.Equal(2, combo.SelectionStart)
     End Sub
 
@@ -46,14 +48,14 @@ Public Class SecureComboboxTests
         combo.SelectionStart = 3
         combo.Type(ControlChars.Back)
         Assert.Equal("abd", combo.ShowSecString)
-        Assert.Equal("abd", combo.Text)
+        Assert.Equal("•••", combo.Text)
         Assert.Equal(2, combo.SelectionStart)
 
         combo.SelectionStart = 1
         combo.SelectionLength = 2
         combo.Type(ControlChars.Back)
         Assert.Equal("a", combo.ShowSecString)
-        Assert.Equal("a", combo.Text)
+        Assert.Equal("•", combo.Text)
     End Sub
 
     <Fact>
@@ -66,13 +68,13 @@ Public Class SecureComboboxTests
         combo.SelectionStart = 1
         combo.Press(Keys.Delete)
         Assert.Equal("acd", combo.ShowSecString)
-        Assert.Equal("acd", combo.Text)
+        Assert.Equal("•••", combo.Text)
         Assert.Equal(1, combo.SelectionStart)
 
         combo.SelectionLength = 2
         combo.Press(Keys.Delete)
         Assert.Equal("a", combo.ShowSecString)
-        Assert.Equal("a", combo.Text)
+        Assert.Equal("•", combo.Text)
         Assert.Equal(1, combo.SelectionStart)
     End Sub
 
@@ -83,19 +85,19 @@ Public Class SecureComboboxTests
         combo.Type("xy")
         combo.SelectedIndex = 1
         Assert.Equal("beta", combo.ShowSecString)
-        Assert.Equal("beta", combo.Text)
+        Assert.Equal("••••", combo.Text)
 
         combo.SelectedIndex = -1
         Assert.Equal("", combo.ShowSecString)
     End Sub
 
     <Fact>
-    Public Sub ReadingGivesTheValueThatTextShows()
+    Public Sub ReadingGivesTheValueThatTextMasks()
         Dim combo As New TypedCombobox()
         combo.Type("secret")
         Assert.Equal("secret", New Net.NetworkCredential("", combo.SecString).Password)
         Assert.Equal("secret", combo.ShowSecString)
-        Assert.Equal("secret", combo.Text)
+        Assert.Equal("••••••", combo.Text)
     End Sub
 
     <Fact>
@@ -105,17 +107,17 @@ Public Class SecureComboboxTests
         combo.ShowSecString = "ab"
         Assert.Equal("ab", combo.ShowSecString)
         Assert.Equal(2, combo.SecString.Length)
-        Assert.Equal("ab", combo.Text)
+        Assert.Equal("••", combo.Text)
 
         combo.SecString = New Net.NetworkCredential("", "hello").SecurePassword
         Assert.Equal("hello", combo.ShowSecString)
         Assert.Equal(5, combo.SecString.Length)
-        Assert.Equal("hello", combo.Text)
+        Assert.Equal("•••••", combo.Text)
 
         combo.SelectionStart = 5
         combo.Type("!")
         Assert.Equal("hello!", combo.ShowSecString)
-        Assert.Equal("hello!", combo.Text)
+        Assert.Equal("••••••", combo.Text)
     End Sub
 
 End Class
