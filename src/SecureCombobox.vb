@@ -191,7 +191,7 @@ Public Class SecureCombobox
     End Sub
 
 
-    Private Function SecurelyShowString()
+    Private Function SecurelyShowString() As String
         Try
             pntr = IntPtr.Zero
             If secureString Is Nothing Then
